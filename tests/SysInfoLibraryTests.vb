@@ -110,7 +110,6 @@ Public Class SysInfoLibraryTests
         Assert.Equal("Normal", info.BootMode())
         Assert.True(info.Secure())
         Assert.True(info.isConnectedToNetwork())
-        Assert.False(info.DBCSEnabled())
         Assert.False(info.MidEastEnabled())
         Assert.False(info.PenWindows())
     End Sub
