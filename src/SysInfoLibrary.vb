@@ -10,16 +10,17 @@ Public Class SysInfoLibrary
     ''' <summary>
     ''' Field order and width must mirror the structure GlobalMemoryStatus fills in, because it is
     ''' passed by reference and written field by field in declaration order.
+    ''' The six size fields are SIZE_T: unsigned and as wide as a pointer.
     ''' </summary>
     Private Structure MEMORYSTATUS
         Public dwLength As Integer
         Public dwMemoryLoad As Integer
-        Public dwTotalPhys As Integer
-        Public dwAvailPhys As Integer
-        Public dwTotalPageFile As Integer
-        Public dwAvailPageFile As Integer
-        Public dwTotalVirtual As Integer
-        Public dwAvailVirtual As Integer
+        Public dwTotalPhys As UIntPtr
+        Public dwAvailPhys As UIntPtr
+        Public dwTotalPageFile As UIntPtr
+        Public dwAvailPageFile As UIntPtr
+        Public dwTotalVirtual As UIntPtr
+        Public dwAvailVirtual As UIntPtr
     End Structure
 
     ''' <summary>
@@ -33,7 +34,7 @@ Public Class SysInfoLibrary
         GlobalMemoryStatus(objmemInfo)
         ' Unlike TotalPhysicalMemory, which is raw WMI bytes read once in New, this reads the live
         ' figure and adds a unit.
-        Return ConvertFreeBytes(CDbl(objmemInfo.dwTotalPhys))
+        Return ConvertFreeBytes(CDbl(objmemInfo.dwTotalPhys.ToUInt64))
 
     End Function
 
@@ -49,7 +50,7 @@ Public Class SysInfoLibrary
         GlobalMemoryStatus(objmemInfo)
         ' The / operator yields a Double, e.g. 2,000 free of 8,000 gives 25. A zero total gives a
         ' non-finite quotient, which cannot convert to Decimal.
-        Dim temp As Decimal = ((objmemInfo.dwAvailPhys / objmemInfo.dwTotalPhys) * 100)
+        Dim temp As Decimal = ((objmemInfo.dwAvailPhys.ToUInt64 / objmemInfo.dwTotalPhys.ToUInt64) * 100)
         ' Decimal rounding goes to the even neighbour, so 12.5 becomes 12 and 13.5 becomes 14.
         temp = Math.Round(temp)
         Return temp & " %"
@@ -61,14 +62,14 @@ Public Class SysInfoLibrary
         GlobalMemoryStatus(objmemInfo)
         ' Whole megabytes with no unit suffix, e.g. 2,147,352,576 bytes / 1,048,576 = 2047.875,
         ' shown as 2048.
-        Return Math.Round(objmemInfo.dwTotalVirtual / 1048576).ToString
+        Return Math.Round(objmemInfo.dwTotalVirtual.ToUInt64 / 1048576).ToString
 
     End Function
 
     Public Function AvailableVirtualMem() As String
 
         GlobalMemoryStatus(objmemInfo)
-        Dim temp As Decimal = ((objmemInfo.dwAvailVirtual / objmemInfo.dwTotalVirtual) * 100)
+        Dim temp As Decimal = ((objmemInfo.dwAvailVirtual.ToUInt64 / objmemInfo.dwTotalVirtual.ToUInt64) * 100)
         temp = Math.Round(temp)
         Return temp & " %"
 
@@ -77,7 +78,7 @@ Public Class SysInfoLibrary
     Public Function AvailablePageFile() As String
 
         GlobalMemoryStatus(objmemInfo)
-        Dim temp As Decimal = ((objmemInfo.dwAvailPageFile / objmemInfo.dwTotalPageFile) * 100)
+        Dim temp As Decimal = ((objmemInfo.dwAvailPageFile.ToUInt64 / objmemInfo.dwTotalPageFile.ToUInt64) * 100)
         temp = Math.Round(temp)
         Return temp & " %"
 
@@ -86,7 +87,7 @@ Public Class SysInfoLibrary
     Public Function TotalPageFile() As String
 
         GlobalMemoryStatus(objmemInfo)
-        Return Math.Round(objmemInfo.dwTotalPageFile / 1048576).ToString
+        Return Math.Round(objmemInfo.dwTotalPageFile.ToUInt64 / 1048576).ToString
 
     End Function
 

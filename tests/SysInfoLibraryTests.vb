@@ -51,15 +51,16 @@ Public Class SysInfoLibraryTests
     End Sub
 
     <Fact>
-    Public Sub FiguresAbove2GBAreCappedButTheLoadIsNot()
+    Public Sub FiguresAbove4GBAreReadInFull()
         MakeRoot("proc/meminfo", "MemTotal: 8388608 kB" & vbLf & "MemAvailable: 2097152 kB" & vbLf,
-                 "proc/self/limits", "Max address space         unlimited            unlimited            bytes" & vbLf)
+                 "proc/self/status", "VmSize:  2097152 kB" & vbLf,
+                 "proc/self/limits", "Max address space         8589934592           unlimited            bytes" & vbLf)
         Dim info As New SysInfoLibrary()
-        Assert.Equal("2 GB", info.GetSysRam())
+        Assert.Equal("8 GB", info.GetSysRam())
         Assert.Equal("75 %", info.MemoryLoad())
-        Assert.Equal("100 %", info.AvailablePhysicalMem())
-        Assert.Equal("2048", info.TotalVirtualMem())
-        Assert.Equal("100 %", info.AvailableVirtualMem())
+        Assert.Equal("25 %", info.AvailablePhysicalMem())
+        Assert.Equal("8192", info.TotalVirtualMem())
+        Assert.Equal("75 %", info.AvailableVirtualMem())
     End Sub
 
     <Fact>

@@ -1,15 +1,15 @@
-/* Stand-in for kernel32's GlobalMemoryStatus, which Linux lacks. It fills the eight 32-bit fields
- * of SysInfoLibrary's MEMORYSTATUS from proc/meminfo, proc/self/status and proc/self/limits under
- * the folder named by the environment variable STUB_ROOT (unset: /). A missing file or line reads
- * as 0. Built by src/clsSystemInf.vbproj into libkernel32.so. */
+/* Stand-in for kernel32's GlobalMemoryStatus, which Linux lacks. It fills the two 32-bit and six
+ * pointer-sized fields of SysInfoLibrary's MEMORYSTATUS from proc/meminfo, proc/self/status and
+ * proc/self/limits under the folder named by the environment variable STUB_ROOT (unset: /). A
+ * missing file or line reads as 0. Built by src/clsSystemInf.vbproj into libkernel32.so. */
 #include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
 
 typedef struct {
-    int32_t dwLength, dwMemoryLoad, dwTotalPhys, dwAvailPhys,
-            dwTotalPageFile, dwAvailPageFile, dwTotalVirtual, dwAvailVirtual;
+    int32_t dwLength, dwMemoryLoad;
+    size_t dwTotalPhys, dwAvailPhys, dwTotalPageFile, dwAvailPageFile, dwTotalVirtual, dwAvailVirtual;
 } MEMORYSTATUS;
 
 /* The number that follows key on the first line of the file that starts with it, times unit;
@@ -34,11 +34,10 @@ static uint64_t read_figure(const char *file, const char *key, uint64_t unit)
     return figure;
 }
 
-/* A byte figure above 2,147,483,647 is written as 2,147,483,647, as for a caller that is not
- * large-address-aware. */
-static int32_t capped(uint64_t bytes)
+/* A byte figure too large for a pointer-sized field is written as all ones, as Windows does. */
+static size_t capped(uint64_t bytes)
 {
-    return bytes > INT32_MAX ? INT32_MAX : (int32_t)bytes;
+    return bytes > SIZE_MAX ? SIZE_MAX : (size_t)bytes;
 }
 
 void GlobalMemoryStatus(MEMORYSTATUS *status)
