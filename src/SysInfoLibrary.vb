@@ -227,13 +227,16 @@ Public Class SysInfoLibrary
 
         ' Builds one CrLf-terminated line per device and returns an empty string when none exist.
         ' A device whose name is Nothing stops the loop with an exception.
-        For Each objSound In objSoundManagement.Get
+        Dim objSoundCollection As Management.ManagementObjectCollection = objSoundManagement.Get
+        For Each objSound In objSoundCollection
             ' Lets the host's message loop run during the WMI enumeration, so host event handlers
             ' can run before this returns.
             Application.DoEvents()
             temp += objSound("name").ToString.TrimStart & ControlChars.CrLf
 
         Next
+        objSoundCollection.Dispose()
+        objSoundManagement.Dispose()
 
         Return temp
 
@@ -253,11 +256,14 @@ Public Class SysInfoLibrary
         (objSoundQuery)
         Dim temp As String = ""
 
-        For Each objSound In objSoundManagement.Get
+        Dim objSoundCollection As Management.ManagementObjectCollection = objSoundManagement.Get
+        For Each objSound In objSoundCollection
             Application.DoEvents()
             temp += objSound("name").ToString.TrimStart & ControlChars.CrLf
 
         Next
+        objSoundCollection.Dispose()
+        objSoundManagement.Dispose()
 
         Return temp
 
@@ -277,11 +283,14 @@ Public Class SysInfoLibrary
         objSoundManagement = New Management.ManagementObjectSearcher(objSoundQuery)
         Dim temp As String = ""
 
-        For Each objSound In objSoundManagement.Get
+        Dim objSoundCollection As Management.ManagementObjectCollection = objSoundManagement.Get
+        For Each objSound In objSoundCollection
             Application.DoEvents()
             temp += objSound("name").ToString.TrimStart & ControlChars.CrLf
 
         Next
+        objSoundCollection.Dispose()
+        objSoundManagement.Dispose()
 
         Return temp
 
@@ -357,14 +366,18 @@ Public Class SysInfoLibrary
     ''' </summary>
     Public Sub New()
 
-        For Each objMgmt In objOS.Get()
+        Dim objOSCollection As ManagementObjectCollection = objOS.Get()
+        For Each objMgmt In objOSCollection
             m_strOSName = objMgmt("name").ToString()
             m_strOSVersion = objMgmt("version").ToString()
             m_strComputerName = objMgmt("csname").ToString()
             m_strWindowsDir = objMgmt("windowsdirectory").ToString
         Next
+        objOSCollection.Dispose()
+        objOS.Dispose()
 
-        For Each objMgmt In objCS.Get()
+        Dim objCSCollection As ManagementObjectCollection = objCS.Get()
+        For Each objMgmt In objCSCollection
             m_strManufacturer = objMgmt("manufacturer").ToString
             m_StrModel = objMgmt("model").ToString
             m_strSystemType = objMgmt("systemtype").ToString
@@ -372,6 +385,8 @@ Public Class SysInfoLibrary
             m_strTPM = objMgmt("totalphysicalmemory").ToString
 
         Next
+        objCSCollection.Dispose()
+        objCS.Dispose()
 
     End Sub
 

@@ -31,7 +31,18 @@ Public Class ManagementObject
 
 End Class
 
+''' <summary>The instances that Get found. Here it holds nothing to release.</summary>
+Public Class ManagementObjectCollection
+    Inherits List(Of ManagementObject)
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+    End Sub
+
+End Class
+
 Public Class ManagementObjectSearcher
+    Implements IDisposable
 
     Private ReadOnly m_className As String
 
@@ -44,11 +55,11 @@ Public Class ManagementObjectSearcher
         m_className = queryString.Substring(queryString.LastIndexOf(" "c) + 1)
     End Sub
 
-    Public Function [Get]() As List(Of ManagementObject)
+    Public Function [Get]() As ManagementObjectCollection
 
         Dim root As String = Environment.GetEnvironmentVariable("STUB_ROOT")
         If String.IsNullOrEmpty(root) Then root = "/"
-        Dim found As New List(Of ManagementObject)
+        Dim found As New ManagementObjectCollection
 
         Select Case m_className.ToUpperInvariant
             Case "WIN32_OPERATINGSYSTEM"
@@ -100,6 +111,10 @@ Public Class ManagementObjectSearcher
         Return found
 
     End Function
+
+    ''' <summary>Here the searcher holds nothing to release.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+    End Sub
 
     ''' <summary>A file's text without its trailing line end, or an empty string where it is missing.</summary>
     Private Shared Function ReadText(ByVal root As String, ByVal relativePath As String) As String
