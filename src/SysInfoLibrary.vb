@@ -248,22 +248,22 @@ Public Class SysInfoLibrary
 
     Public Function GetVideoCard() As String
 
-        Dim objSoundManagement As Management.ManagementObjectSearcher
-        Dim objSound As Management.ManagementObject
-        Dim objSoundQuery As Management.SelectQuery
-        objSoundQuery = New Management.SelectQuery("Win32_VideoController")
-        objSoundManagement = New Management.ManagementObjectSearcher _
-        (objSoundQuery)
+        Dim objVideoManagement As Management.ManagementObjectSearcher
+        Dim objVideo As Management.ManagementObject
+        Dim objVideoQuery As Management.SelectQuery
+        objVideoQuery = New Management.SelectQuery("Win32_VideoController")
+        objVideoManagement = New Management.ManagementObjectSearcher _
+        (objVideoQuery)
         Dim temp As String = ""
 
-        Dim objSoundCollection As Management.ManagementObjectCollection = objSoundManagement.Get
-        For Each objSound In objSoundCollection
+        Dim objVideoCollection As Management.ManagementObjectCollection = objVideoManagement.Get
+        For Each objVideo In objVideoCollection
             Application.DoEvents()
-            temp += objSound("name").ToString.TrimStart & ControlChars.CrLf
+            temp += objVideo("name").ToString.TrimStart & ControlChars.CrLf
 
         Next
-        objSoundCollection.Dispose()
-        objSoundManagement.Dispose()
+        objVideoCollection.Dispose()
+        objVideoManagement.Dispose()
 
         Return temp
 
@@ -275,22 +275,22 @@ Public Class SysInfoLibrary
 
     Public Function GetKeyBoard() As String
 
-        Dim objSoundManagement As Management.ManagementObjectSearcher
-        Dim objSound As Management.ManagementObject
-        Dim objSoundQuery As Management.SelectQuery
-        objSoundQuery = New Management.SelectQuery("Win32_KeyBoard")
+        Dim objKeyBoardManagement As Management.ManagementObjectSearcher
+        Dim objKeyBoard As Management.ManagementObject
+        Dim objKeyBoardQuery As Management.SelectQuery
+        objKeyBoardQuery = New Management.SelectQuery("Win32_KeyBoard")
 
-        objSoundManagement = New Management.ManagementObjectSearcher(objSoundQuery)
+        objKeyBoardManagement = New Management.ManagementObjectSearcher(objKeyBoardQuery)
         Dim temp As String = ""
 
-        Dim objSoundCollection As Management.ManagementObjectCollection = objSoundManagement.Get
-        For Each objSound In objSoundCollection
+        Dim objKeyBoardCollection As Management.ManagementObjectCollection = objKeyBoardManagement.Get
+        For Each objKeyBoard In objKeyBoardCollection
             Application.DoEvents()
-            temp += objSound("name").ToString.TrimStart & ControlChars.CrLf
+            temp += objKeyBoard("name").ToString.TrimStart & ControlChars.CrLf
 
         Next
-        objSoundCollection.Dispose()
-        objSoundManagement.Dispose()
+        objKeyBoardCollection.Dispose()
+        objKeyBoardManagement.Dispose()
 
         Return temp
 
