@@ -404,7 +404,6 @@ Public Class SysInfoLibrary
     Public Shared Function ConvertFreeBytes(ByVal Value As Double) As String
         'Move from Tera to Giga,Mega,Kilo and Byte
 
-        Dim bytes As String = ""
         ' Each branch divides by a power of 1024 and keeps two decimals, e.g. 1,610,612,736 /
         ' 1,073,741,824 gives "1.5 GB". Negative values fall to the bytes branch. NaN matches no
         ' branch, so the function returns Nothing.
@@ -421,7 +420,7 @@ Public Class SysInfoLibrary
             Value = Math.Round(Value, 2)
             Return Value.ToString & " GB"
 
-        ElseIf ((Value >= CDbl(1048576)) And (Value < CDbl(1073741824))) Then 'Convert to MEGABYTES. 1MB = 1024K
+        ElseIf ((Value >= CDbl(1048576)) And (Value < CDbl(1073741824))) Then
             'Convert to MEGABYTES. 1MB = 1024K
             Value = Value / CDbl(1048576)
             Value = Math.Round(Value, 2)
