@@ -34,7 +34,7 @@ Public Class SysInfoLibrary
         GlobalMemoryStatus(objmemInfo)
         ' Unlike TotalPhysicalMemory, which is raw WMI bytes read once in New, this reads the live
         ' figure and adds a unit.
-        Return ConvertFreeBytes(CDbl(objmemInfo.dwTotalPhys.ToUInt64))
+        Return ConvertFreeBytes(objmemInfo.dwTotalPhys.ToUInt64)
 
     End Function
 
@@ -407,30 +407,30 @@ Public Class SysInfoLibrary
         ' Each branch divides by a power of 1024 and keeps two decimals, e.g. 1,610,612,736 /
         ' 1,073,741,824 gives "1.5 GB". Negative values fall to the bytes branch. NaN matches no
         ' branch, so the function returns Nothing.
-        If (Value >= CDbl(1099511627776)) Then
+        If (Value >= 1099511627776) Then
             'Convert to TERABYTES. 1TB = 1024GB
-            Value = Value / CDbl(1099511627776)
+            Value = Value / 1099511627776
             Value = Math.Round(Value, 2)
             Return Value.ToString & " TB"
 
-        ElseIf ((Value >= CDbl(1073741824)) And (Value < CDbl(1099511627776))) Then
+        ElseIf ((Value >= 1073741824) And (Value < 1099511627776)) Then
 
             ' Convert to GIGABYTES. 1GB = 1024MB
-            Value = Value / CDbl(1073741824)
+            Value = Value / 1073741824
             Value = Math.Round(Value, 2)
             Return Value.ToString & " GB"
 
-        ElseIf ((Value >= CDbl(1048576)) And (Value < CDbl(1073741824))) Then
+        ElseIf ((Value >= 1048576) And (Value < 1073741824)) Then
             'Convert to MEGABYTES. 1MB = 1024K
-            Value = Value / CDbl(1048576)
+            Value = Value / 1048576
             Value = Math.Round(Value, 2)
             Return Value.ToString & " MB"
 
-        ElseIf ((Value >= CDbl(1024)) And (Value < CDbl(1048576))) Then
-            Value = Value / CDbl(1024)
+        ElseIf ((Value >= 1024) And (Value < 1048576)) Then
+            Value = Value / 1024
             Value = Math.Round(Value, 2)
             Return Value.ToString & " KB"
-        ElseIf Value < CDbl(1024) Then
+        ElseIf Value < 1024 Then
             Value = Math.Round(Value, 2)
             Return Value.ToString & " bytes"
         End If
